@@ -30,9 +30,8 @@ Public Class AppTests
     Private Shared Function WaitForStarts(dir As String, count As Integer) As Integer()
         Dim log = Path.Combine(dir, "updater.log")
         For i = 1 To 100
-            If File.Exists(log) AndAlso File.ReadAllLines(log).Length >= count Then
-                Return File.ReadAllLines(log).Select(AddressOf Integer.Parse).ToArray()
-            End If
+            Dim ids = If(File.Exists(log), File.ReadAllLines(log), {})
+            If ids.Length >= count Then Return ids.Select(AddressOf Integer.Parse).ToArray()
             Threading.Thread.Sleep(100)
         Next
         Throw New Sdk.XunitException("the updater was not started " & count & " time(s)")
