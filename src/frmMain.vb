@@ -4,9 +4,11 @@ Public Class frmMain
         For Each proc As Process In System.Diagnostics.Process.GetProcesses()
             ' ProcessName carries no ".exe" and the match is case-sensitive, so any process named
             ' exactly "updater" is killed, wherever it runs from. A running exe cannot be
-            ' replaced, so this comes before the swaps.
+            ' replaced, so this comes before the swaps, and Kill does not wait for the process to
+            ' end, so WaitForExit does.
             If proc.ProcessName.Equals("updater") Then
                 proc.Kill()
+                proc.WaitForExit()
             End If
         Next
 
