@@ -89,12 +89,12 @@ Public Class AppTests
         Dim dir = NewFolder()
         Dim theme = Path.Combine(dir, "theme")
         Dim images = {"overall_bar", "patch_bar", "button_click", "button_hover", "button_normal", "button_updating", "updater_bg"}
-        For i = 0 To 6
+        For i = 0 To images.Length - 1
             File.WriteAllText(Path.Combine(theme, images(i) & ".png"), "old")
             If i Mod 2 = parity Then File.WriteAllText(Path.Combine(theme, "new" & images(i) & ".png"), images(i))
         Next
         RunAppAndStopUpdater(dir)
-        For i = 0 To 6
+        For i = 0 To images.Length - 1
             Assert.Equal(If(i Mod 2 = parity, images(i), "old"), File.ReadAllText(Path.Combine(theme, images(i) & ".png")))
         Next
         Assert.Empty(Directory.GetFiles(theme, "new*"))
